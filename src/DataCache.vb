@@ -275,13 +275,49 @@ Public Class DataCache
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Replaces the cache rows of every contact that RestrictString matches, as AddContact does for
+    ''' one contact: in the selected folders, or with all folders selected in the selected contact
+    ''' folders of the default store, walked as GetModified walks them.
+    ''' </summary>
     Private Sub UpdateFolders(ByVal RestrictString As String)
+        Dim oMAPIFolder As Outlook.MAPIFolder
+
         Try
             objFrmCreateCache.NewCache = False
-
+            If AllFoldersSelected Then
+                oMAPIFolder = gNameSpace.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderInbox)
+                If Not oMAPIFolder Is Nothing Then UpdateSubFolders(oMAPIFolder.Parent, RestrictString)
+            Else
+                For j As Integer = 1 To NbFoldersSelected
+                    UpdateContactsOfFolder(gNameSpace.GetFolderFromID(EntryIDSelected(j), StoreIDSelected(j)), RestrictString)
+                Next j
+            End If
+            oMAPIFolder = Nothing
         Catch oErr As Exception
             If gDevelopper Then objFLog.Addlog(" =====> Error(UpdateFolders): " & oErr.Message & " in " & Err.Source)
         End Try
+    End Sub
+
+    Private Sub UpdateSubFolders(ByVal Folder As Outlook.MAPIFolder, ByVal RestrictString As String)
+        Dim oFolders As Outlook.Folders = Folder.Folders
+
+        For i As Integer = 1 To oFolders.Count
+            If IsContactFolderSelected(oFolders.Item(i)) Then UpdateContactsOfFolder(oFolders.Item(i), RestrictString)
+            UpdateSubFolders(oFolders.Item(i), RestrictString)
+        Next
+    End Sub
+
+    Private Sub UpdateContactsOfFolder(ByVal Folder As Outlook.MAPIFolder, ByVal RestrictString As String)
+        Dim oRestrictItems
+
+        If Folder.DefaultItemType = Outlook.OlItemType.olContactItem Then
+            oRestrictItems = Folder.Items.Restrict(RestrictString)
+            If gDevelopper Then objFLog.Addlog("UpdateContactsOfFolder: '" & Folder.FolderPath & "' with " & oRestrictItems.Count & " changed contacts.")
+            For j As Integer = 1 To oRestrictItems.Count
+                If oRestrictItems.Item(j).Class = Outlook.OlObjectClass.olContact Then AddContact(oRestrictItems.Item(j), True)
+            Next
+        End If
     End Sub
 
     Friend Sub UpdateKeyChange()

@@ -294,7 +294,7 @@ Module GlobCode
 
 
     Public Sub ShowMessage(ByVal Message As String, ByVal CheckBoxMsg As String)
-        If gNameSpace IsNot Nothing AndAlso gNameSpace.Application.Assistance IsNot Nothing Then
+        If gNameSpace IsNot Nothing AndAlso gNameSpace.Application.Assistant IsNot Nothing Then
             Dim oBalloon As Balloon = gNameSpace.Application.Assistant.NewBalloon
             oBalloon.Animation = MsoAnimationType.msoAnimationGetAttentionMajor
             ' The brace codes are balloon formatting tags that set a colour and underline around

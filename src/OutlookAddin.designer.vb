@@ -137,3 +137,12 @@ Partial Public NotInheritable Class OutlookAddIn
 
 #End Region 'Designer created code
 End Class
+
+Partial Friend NotInheritable Class Globals
+
+    Private Sub New()
+    End Sub
+
+    Friend Shared Factory As Global.Microsoft.Office.Tools.Outlook.Factory
+    Friend Shared OutlookAddIn As OutlookAddIn
+End Class

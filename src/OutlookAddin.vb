@@ -15,6 +15,18 @@ Partial Public NotInheritable Class OutlookAddIn
     Private WithEvents OTimer As New System.Windows.Forms.Timer
 
     ''' <summary>
+    ''' Items of the watched contact folder: their add, change and remove events update the cache.
+    ''' </summary>
+    Private WithEvents OutlookContactItems As Outlook.Items
+    ''' <summary>
+    ''' The session's stores (Pst) and the folders of the default store's root (myOlFolders). Their
+    ''' events are hooked with AddHandler, so they still fire once these references are released.
+    ''' </summary>
+    Private Pst As Outlook.Folders
+    Private myOlFolders As Outlook.Folders
+    Private MyFolder As Outlook.MAPIFolder
+
+    ''' <summary>
     ''' Releases the ODBC connection and the Outlook references held in shared fields, then clears
     ''' SynchroInProgress if the add-in is active. Application_Quit calls this method.
     ''' </summary>
@@ -256,6 +268,10 @@ Partial Public NotInheritable Class OutlookAddIn
             End If
             Dim [NameSpace] As Outlook.NameSpace
             [NameSpace] = Application.Session
+            Pst = [NameSpace].Folders
+            AddHandler Pst.FolderAdd, AddressOf Pst_FolderAdd
+            AddHandler Pst.FolderChange, AddressOf Pst_FolderChange
+            AddHandler Pst.FolderRemove, AddressOf Pst_FolderRemove
 
             ' The parent of the default Contacts folder is its store root. The root's Folders
             ' collection is where FolderAdd is watched.
@@ -263,6 +279,7 @@ Partial Public NotInheritable Class OutlookAddIn
             If MyFolder IsNot Nothing Then
                 If gDevelopper Then objFLog.Addlog(" ==> PST of DefaultContactFolder : " & MyFolder.FolderPath)
                 myOlFolders = MyFolder.Folders
+                AddHandler myOlFolders.FolderAdd, AddressOf myOlFolders_FolderAdd
             End If
 
             'Set flag to restore the access of other PIMphony synchros...
@@ -293,17 +310,17 @@ Partial Public NotInheritable Class OutlookAddIn
     ''' <summary>
     ''' Outlook's ItemRemove event passes no item, so nothing here identifies the removed contact.
     ''' </summary>
-    Private Sub Items_ItemRemove()
+    Private Sub Items_ItemRemove() Handles OutlookContactItems.ItemRemove
         RemoveContactItem()
     End Sub
 
-    Private Sub Items_ItemChange(ByVal item As Object)
+    Private Sub Items_ItemChange(ByVal item As Object) Handles OutlookContactItems.ItemChange
         If Not (item Is Nothing) Then
             ChangeContactItem(item)
         End If
     End Sub
 
-    Private Sub Items_ItemAdd(ByVal item As Object)
+    Private Sub Items_ItemAdd(ByVal item As Object) Handles OutlookContactItems.ItemAdd
         If Not (item Is Nothing) Then
             AddContactItem(item)
         End If
@@ -320,6 +337,7 @@ Partial Public NotInheritable Class OutlookAddIn
 
         Try
             If gDevelopper Then objFLog.Addlog("==== Scanning ALL PST (AllFoldersSelected)")
+            gNameSpace = Application.Session
 
             ContactFoldersNb = 1
             j = 1
@@ -339,6 +357,27 @@ Partial Public NotInheritable Class OutlookAddIn
             End If
         Catch ex As Exception
             If gDevelopper Then objFLog.Addlog(" =====> Error(CreateCacheForAllPst): " & ex.Message & " in " & Err.Source & "")
+        Finally
+            Folder = Nothing
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Watches the contact folders selected in the registry, as SetFolder does in all-folders mode:
+    ''' each one replaces the previous value of OutlookContactItems.
+    ''' </summary>
+    Private Sub SetEventsOnFolderSelected()
+        Dim i As Integer
+        Dim Folder As Outlook.MAPIFolder
+
+        Try
+            For i = 1 To NbFoldersSelected
+                Folder = gNameSpace.GetFolderFromID(EntryIDSelected(i), StoreIDSelected(i))
+                If gDevelopper Then objFLog.Addlog("SetEventsOnFolderSelected : '" & Folder.FolderPath & "' selected" & " (no " & i & ").")
+                OutlookContactItems = Folder.Items
+            Next
+        Catch ex As Exception
+            If gDevelopper Then objFLog.Addlog(" =====> Error(SetEventsOnFolderSelected): " & ex.Message & " in " & Err.Source)
         Finally
             Folder = Nothing
         End Try
@@ -532,7 +571,7 @@ Partial Public NotInheritable Class OutlookAddIn
     ''' OnBeginShutdown already clears SynchroInProgress when the add-in is active. The write on the
     ''' next line repeats it under the same condition.
     ''' </summary>
-    Private Sub Application_Quit()
+    Private Sub Application_Quit() Handles Application.Quit
         Try
 
             If gDevelopper Then objFLog.Addlog("IDTExtensibility2_OnDisconnection")

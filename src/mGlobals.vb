@@ -42,6 +42,64 @@ Module mGlobals
     Public Const PhoneNumber As String = "PHONENUMBER="
     Public Const SEPARATOR As String = ";"
 
+    'Registry roots, as APIWin32 takes them
+    Public Const HKEY_CURRENT_USER As Long = -2147483647
+    Public Const HKEY_LOCAL_MACHINE As Long = -2147483646
+
+    ''' <summary>
+    ''' One store known to TStoreID: its Index in the table and its Outlook StoreID.
+    ''' </summary>
+    Public Structure PstFile
+        Public Index As String
+        Public StoreID As String
+    End Structure
+
+    'Shared state of the add-in
+    Public gDevelopper As Boolean
+    Public gNameSpace As Microsoft.Office.Interop.Outlook.NameSpace
+    Public cnODBC As New System.Data.Odbc.OdbcConnection
+    Public mvarRecord As DataSet
+    Public gRecords As DataSet
+    Public gDataCache As DataCache
+    Public gFirstTime As Boolean
+    Public strPIMphonyCompleteName As String
+    Public strPIMphonyShortName As String
+    Public AllFoldersSelected As Boolean
+    Public NbFoldersSelected As Integer
+    Public EntryIDSelected(16) As String
+    Public StoreIDSelected(16) As String
+    Public gPstFiles(100) As PstFile
+    Public ContactFoldersNb As Integer
+
+    ''' <summary>
+    ''' The add-in's per-user data folder, created when missing, without a trailing separator.
+    ''' </summary>
+    Public Function DataPath() As String
+        DataPath = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "OutlookAddin")
+        System.IO.Directory.CreateDirectory(DataPath)
+    End Function
+
+    ''' <summary>
+    ''' The folder of the add-in's DLL, where the template connect2013.etf lies.
+    ''' </summary>
+    Public Function AppPath() As String
+        Return System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
+    End Function
+
+    ''' <summary>
+    ''' Grants Everyone full control of the file. Where the platform refuses, the error is logged
+    ''' and the caller goes on.
+    ''' </summary>
+    Public Sub SetFileEveryoneAccess(ByVal FilePath As String)
+        Try
+            Dim Security As System.Security.AccessControl.FileSecurity = System.IO.File.GetAccessControl(FilePath)
+            Security.AddAccessRule(New System.Security.AccessControl.FileSystemAccessRule(New System.Security.Principal.SecurityIdentifier(System.Security.Principal.WellKnownSidType.WorldSid, Nothing), System.Security.AccessControl.FileSystemRights.FullControl, System.Security.AccessControl.AccessControlType.Allow))
+            System.IO.File.SetAccessControl(FilePath, Security)
+        Catch ex As Exception
+            If gDevelopper Then objFLog.Addlog(" =====> Error(SetFileEveryoneAccess). Error: " & ex.Message)
+        End Try
+    End Sub
+
     Public Function GetFieldValue(data As String, Field As String) As String
         ' extract value for a field from a string having format
         ' 'Field1= value1; Field2= value2; ...;
