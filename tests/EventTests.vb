@@ -1,0 +1,73 @@
+Imports Xunit
+
+''' <summary>
+''' Outlook events after the first build. With all folders selected, the watched contact folder is
+''' the last one the walk selects, \\Personal Folders\Contacts\Family.
+''' </summary>
+Public Class EventTests
+
+    Private Function RunWith(ByVal settings As String, ByVal ParamArray lines As String()) As HostRun
+        RunWith = New HostRun
+        RunWith.Run(HostRun.Mailbox, RunWith.Settings & settings, "End of frmCreateCache.start()", lines)
+    End Function
+
+    Private Function RowsOf(ByVal run As HostRun, ByVal entryID As String) As List(Of String)
+        Return run.Rows("SELECT PhoneNumber, StoreID, Name FROM TCache WHERE EntryID = '" & entryID & "' ORDER BY rowid")
+    End Function
+
+    <Fact>
+    Public Sub NewContactAddsItsNumbers()
+        Dim run As HostRun = RunWith("", "contact | \\Personal Folders\Contacts\Family | FullName=Marc Roux | LastName=Roux | MobileTelephoneNumber=07 01 | HomeTelephoneNumber=01 02")
+
+        Assert.Equal({"0102|1|Roux", "0701|1|Roux"}, RowsOf(run, "\\Personal Folders\Contacts\Family#2"))
+    End Sub
+
+    <Fact>
+    Public Sub ChangedContactReplacesItsNumbers()
+        Dim run As HostRun = RunWith("", "change | \\Personal Folders\Contacts\Family#1 | CompanyMainTelephoneNumber=0900 | MobileTelephoneNumber=06 77")
+
+        Assert.Equal({"0900|1|Reception", "0677|1|Reception"}, RowsOf(run, "\\Personal Folders\Contacts\Family#1"))
+    End Sub
+
+    <Fact>
+    Public Sub RemovedContactOnlyLogs()
+        Dim run As HostRun = RunWith("", "remove | \\Personal Folders\Contacts\Family#1")
+
+        Assert.Contains("Removing...", run.ReadLog("addin.log"))
+        Assert.Equal({"0800|1|Reception"}, RowsOf(run, "\\Personal Folders\Contacts\Family#1"))
+    End Sub
+
+    <Fact>
+    Public Sub NewContactFolderIsWatchedInAllFoldersMode()
+        Dim run As HostRun = RunWith("", "folder | \\Personal Folders\Friends | contacts", "contact | \\Personal Folders\Friends | LastName=Roux | HomeTelephoneNumber=0102")
+
+        Assert.Equal({"0102|1|Roux"}, RowsOf(run, "\\Personal Folders\Friends#1"))
+    End Sub
+
+    <Theory>
+    <InlineData("1", "0", 1)>
+    <InlineData("", "", 0)>
+    Public Sub NewContactFolderIsWatchedWhenTheRegistryAsks(ByVal flag As String, ByVal flagAfter As String, ByVal rows As Integer)
+        Dim run As HostRun = RunWith(CacheTests.Selection & "[HKEY_CURRENT_USER\Software\Lormevan\4902\Popup\outlook98]" & vbLf & """IsNewSBCFolder""=""" & flag & """" & vbLf,
+                                     "folder | \\Personal Folders\Friends | contacts", "contact | \\Personal Folders\Friends | LastName=Roux | HomeTelephoneNumber=0102")
+
+        Assert.Equal(rows, RowsOf(run, "\\Personal Folders\Friends#1").Count)
+        Assert.Equal(flagAfter, run.Reg("IsNewSBCFolder", "outlook98"))
+    End Sub
+
+    <Fact>
+    Public Sub NewStoreIsRecorded()
+        Dim run As HostRun = RunWith("", "store | Team")
+
+        Assert.Equal({"1|Personal Folders", "2|Archives", "3|Team"}, run.Rows("SELECT * FROM TStoreID ORDER BY ""Index"""))
+    End Sub
+
+    <Fact>
+    Public Sub QuitShutsTheAddinDown()
+        Dim run As HostRun = RunWith("")
+
+        Assert.Contains("IDTExtensibility2_OnBeginShutdown", run.ReadLog("addin.log"))
+        Assert.Equal("0", run.Reg("SynchroInProgress"))
+    End Sub
+
+End Class
