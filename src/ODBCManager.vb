@@ -1,5 +1,3 @@
-Imports System.Runtime.InteropServices
-
 ''' <summary>
 ''' Reads and writes the user data source through the ODBC installer API, file "odbc.ini". On
 ''' Windows that is the registry key Software\ODBC\ODBC.INI\&lt;dsn&gt;, its Engines\Jet subkey

@@ -6,7 +6,7 @@ Public Class StartupTests
     <Fact>
     Public Sub StartupWritesTheFlagsAndTheDataSource()
         Dim run As New HostRun
-        Dim host As Process = run.Start(HostRun.Mailbox, run.Settings, "======= SYNCHRO FLAG RESET =======")
+        Dim host As Process = run.Start(HostRun.Mailbox, run.Settings, "End of frmCreateCache.start()")
         Assert.Equal("0", run.Reg("SynchroInProgress"))
         run.Finish(host)
 

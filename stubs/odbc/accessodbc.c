@@ -125,28 +125,23 @@ static SQLCHAR *access_statement(SQLCHAR *in, SQLINTEGER inlen)
     return (SQLCHAR *)copy;
 }
 
-SQLRETURN SQL_API SQLPrepare(SQLHSTMT h, SQLCHAR *in, SQLINTEGER inlen)
+/* Hands the statement on to the SQLite driver's function of that name, in its Access form. */
+static SQLRETURN run_statement(const char *name, SQLHSTMT h, SQLCHAR *in, SQLINTEGER inlen)
 {
-    static SQLRETURN (SQL_API *real)(SQLHSTMT, SQLCHAR *, SQLINTEGER);
+    SQLRETURN (SQL_API *real)(SQLHSTMT, SQLCHAR *, SQLINTEGER) = sqlite_function(name);
     SQLCHAR *statement = access_statement(in, inlen);
-    SQLRETURN ret;
+    SQLRETURN ret = real ? real(h, statement, SQL_NTS) : SQL_ERROR;
 
-    if (!real)
-        real = sqlite_function("SQLPrepare");
-    ret = real ? real(h, statement, SQL_NTS) : SQL_ERROR;
     free(statement);
     return ret;
 }
 
+SQLRETURN SQL_API SQLPrepare(SQLHSTMT h, SQLCHAR *in, SQLINTEGER inlen)
+{
+    return run_statement("SQLPrepare", h, in, inlen);
+}
+
 SQLRETURN SQL_API SQLExecDirect(SQLHSTMT h, SQLCHAR *in, SQLINTEGER inlen)
 {
-    static SQLRETURN (SQL_API *real)(SQLHSTMT, SQLCHAR *, SQLINTEGER);
-    SQLCHAR *statement = access_statement(in, inlen);
-    SQLRETURN ret;
-
-    if (!real)
-        real = sqlite_function("SQLExecDirect");
-    ret = real ? real(h, statement, SQL_NTS) : SQL_ERROR;
-    free(statement);
-    return ret;
+    return run_statement("SQLExecDirect", h, in, inlen);
 }
