@@ -63,6 +63,26 @@ Public Class EventTests
     End Sub
 
     <Fact>
+    Public Sub ClosedStoreAndChangedStoreRootOnlyLog()
+        Dim run As HostRun = RunWith("", "folder | \\Archives\New | contacts", "close | Archives")
+
+        Assert.Contains("Pst_FolderChange", run.ReadLog("addin.log"))
+        Assert.Contains("Pst_FolderRemove", run.ReadLog("addin.log"))
+    End Sub
+
+    <Fact>
+    Public Sub QuitDuringTheFirstBuildEndsOutlook()
+        Dim run As New HostRun
+        Dim mailbox As String = "store | Personal Folders" & vbLf & "folder | \\Personal Folders\Inbox | mail" & vbLf & "folder | \\Personal Folders\Contacts | contacts" & vbLf &
+            String.Concat(Enumerable.Range(1, 500).Select(Function(i) "contact | \\Personal Folders\Contacts | LastName=N" & i & " | MobileTelephoneNumber=06" & i & " | HomeTelephoneNumber=01" & i & vbLf))
+
+        Assert.Equal(0, run.Finish(run.Start(mailbox, run.Settings, "frmCreateCache START")))
+        Dim log As String = run.ReadLog("addin.log")
+        Assert.InRange(log.IndexOf("IDTExtensibility2_OnDisconnection"), 0, log.IndexOf("End of frmCreateCache.start()"))
+        Assert.Equal("0", run.Reg("SynchroInProgress"))
+    End Sub
+
+    <Fact>
     Public Sub QuitShutsTheAddinDown()
         Dim run As HostRun = RunWith("")
 

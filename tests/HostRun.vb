@@ -70,16 +70,19 @@ Public Class HostRun
     End Function
 
     ''' <summary>
-    ''' Types the lines into the host, then "quit", and waits for its end.
+    ''' Types the lines into the host, then "quit", and waits for its end: its exit code, which is
+    ''' not 0 when it had to be killed.
     ''' </summary>
-    Public Sub Finish(ByVal host As Process, ByVal ParamArray lines As String())
+    Public Function Finish(ByVal host As Process, ByVal ParamArray lines As String()) As Integer
         For Each line As String In lines
             host.StandardInput.WriteLine(line)
         Next
         host.StandardInput.WriteLine("quit")
         If Not host.WaitForExit(60000) Then host.Kill()
+        host.WaitForExit()
+        Finish = host.ExitCode
         host.Dispose()
-    End Sub
+    End Function
 
     Public Sub Run(ByVal mailboxText As String, ByVal regText As String, ByVal marker As String, ByVal ParamArray lines As String())
         Finish(Start(mailboxText, regText, marker), lines)

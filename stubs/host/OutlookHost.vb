@@ -10,6 +10,7 @@
 '   contact | \\STORE\PATH | Field=Value | ...   a contact in that folder
 '   change | ENTRYID | Field=Value | ...         a change to a contact
 '   remove | ENTRYID                             a contact deleted
+'   close | NAME                                 a store closed
 ' Contacts loaded from the mailbox were last modified on 01/01/2000 00:00, those of the input at
 ' that moment, unless a LastModificationTime=MM/dd/yyyy HH:mm field says otherwise.
 Imports System.IO
@@ -21,6 +22,10 @@ Imports Microsoft.Office.Interop
 Imports Microsoft.Win32
 
 Module OutlookHost
+
+    ''' <summary>Set once the user quits: the message loop ends at its next idle moment, even
+    ''' when the add-in's own DoEvents or a message box took the first request to end.</summary>
+    Private Quitting As Boolean
 
     Private Class HostServices
         Implements IServiceProvider
@@ -57,6 +62,7 @@ Module OutlookHost
         Dim input As New Thread(Sub() ReadInput(app, ui))
         input.IsBackground = True
         input.Start()
+        AddHandler Application.Idle, Sub(sender, e) If Quitting Then Application.ExitThread()
         Application.Run()
         addin.OnShutdown()
     End Sub
@@ -69,8 +75,8 @@ Module OutlookHost
             line = Console.ReadLine()
         Loop
         ui.Send(Sub(state)
+                    Quitting = True
                     app.Close()
-                    Application.ExitThread()
                 End Sub, Nothing)
     End Sub
 
@@ -90,6 +96,11 @@ Module OutlookHost
                     Save(app.Session.GetItemFromID(parts(1)), parts, modified)
                 Case "remove"
                     app.Session.GetItemFromID(parts(1)).Delete()
+                Case "close"
+                    Dim stores As Outlook.Folders = app.Session.Folders
+                    For i As Integer = stores.Count To 1 Step -1
+                        If stores(i).StoreID = parts(1) Then stores.Remove(i)
+                    Next
                 Case Else
                     Throw New ArgumentException("unknown line")
             End Select

@@ -1,7 +1,7 @@
 ' Stand-in for the Outlook object model (Microsoft.Office.Interop.Outlook). There is no Outlook and
 ' no COM here: stores, folders and contacts are held in memory and filled by the host example. It
-' gives the members the add-in calls, and the few the host uses to act as a user (Folders.Add,
-' Items.Add, ContactItem.Save and Delete), which raise the events Outlook raises.
+' gives the members the add-in calls, and the few the host uses to act as a user (Folders.Add and
+' Remove, Items.Add, ContactItem.Save and Delete), which raise the events Outlook raises.
 ' Ids are plain text: a store's StoreID is its name, a folder's EntryID is its FolderPath
 ' (\\Store\Folder\Subfolder), a contact's EntryID is its folder's EntryID, "#" and its number in
 ' that folder (\\Store\Contacts#2).
@@ -168,13 +168,26 @@ Namespace Microsoft.Office.Interop.Outlook
             End Get
         End Property
 
-        ''' <summary>Adds a folder of that kind; in the session's Folders, a store of that name.</summary>
+        ''' <summary>Adds a folder of that kind; in the session's Folders, a store of that name. A
+        ''' folder added under a store's root changes that root, in the session's Folders.</summary>
         Public Function Add(ByVal Name As String, Optional ByVal Type As OlDefaultFolders = OlDefaultFolders.olFolderInbox) As MAPIFolder
             Dim folder As New MAPIFolder(Name, mParent, If(Type = OlDefaultFolders.olFolderContacts, OlItemType.olContactItem, OlItemType.olMailItem))
             List.Add(folder)
             RaiseEvent FolderAdd(folder)
+            Dim session As [NameSpace] = If(TypeOf mParent Is MAPIFolder, TryCast(mParent.Parent, [NameSpace]), Nothing)
+            If session IsNot Nothing Then session.Folders.Changed(mParent)
             Return folder
         End Function
+
+        ''' <summary>Removes the folder; in the session's Folders, closes that store.</summary>
+        Public Sub Remove(ByVal Index As Integer)
+            List.RemoveAt(Index - 1)
+            RaiseEvent FolderRemove()
+        End Sub
+
+        Friend Sub Changed(ByVal Folder As MAPIFolder)
+            RaiseEvent FolderChange(Folder)
+        End Sub
     End Class
 
     Public Class Items
