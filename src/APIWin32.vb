@@ -16,12 +16,13 @@ Module APIWin32
                 Case -2147483647L : rkKeyRoot = Microsoft.Win32.Registry.CurrentUser
                 Case -2147483646L : rkKeyRoot = Microsoft.Win32.Registry.LocalMachine
                     ' A 64-bit process sees the native view, so the path is moved under
-                    ' Wow6432Node to reach the 32-bit view. The whole path is lowercased, which
-                    ' lookup tolerates because registry key names are case-insensitive.
-                    If IntPtr.Size = 8 Then KeyName = KeyName.ToLower.Replace("software", "SOFTWARE\Wow6432Node")
+                    ' Wow6432Node to reach the 32-bit view: only its first "software" is replaced.
+                    ' The whole path is lowercased, which lookup tolerates because registry key
+                    ' names are case-insensitive.
+                    If IntPtr.Size = 8 Then KeyName = Replace(KeyName.ToLower, "software", "SOFTWARE\Wow6432Node", 1, 1)
                 Case -2147483645L : rkKeyRoot = Microsoft.Win32.Registry.Users
             End Select
-            rkKeyName = rkKeyRoot.OpenSubKey(KeyName, True)
+            rkKeyName = rkKeyRoot.OpenSubKey(KeyName, False)
             If rkKeyName Is Nothing Then Return KeyVal
 
             ' An absent value gives Nothing, which Convert.ToString turns into String.Empty. So a
@@ -47,7 +48,7 @@ Module APIWin32
                 Case -2147483648L : rkKeyRoot = Microsoft.Win32.Registry.ClassesRoot
                 Case -2147483647L : rkKeyRoot = Microsoft.Win32.Registry.CurrentUser
                 Case -2147483646L : rkKeyRoot = Microsoft.Win32.Registry.LocalMachine
-                    If IntPtr.Size = 8 Then KeyName = KeyName.ToLower.Replace("software", "SOFTWARE\Wow6432Node")
+                    If IntPtr.Size = 8 Then KeyName = Replace(KeyName.ToLower, "software", "SOFTWARE\Wow6432Node", 1, 1)
                 Case -2147483645L : rkKeyRoot = Microsoft.Win32.Registry.Users
             End Select
             rkKeyName = rkKeyRoot.OpenSubKey(KeyName, True)
@@ -76,7 +77,7 @@ Module APIWin32
                 Case -2147483648L : rkKeyRoot = Microsoft.Win32.Registry.ClassesRoot
                 Case -2147483647L : rkKeyRoot = Microsoft.Win32.Registry.CurrentUser
                 Case -2147483646L : rkKeyRoot = Microsoft.Win32.Registry.LocalMachine
-                    If IntPtr.Size = 8 Then KeyName = KeyName.ToLower.Replace("software", "SOFTWARE\Wow6432Node")
+                    If IntPtr.Size = 8 Then KeyName = Replace(KeyName.ToLower, "software", "SOFTWARE\Wow6432Node", 1, 1)
                 Case -2147483645L : rkKeyRoot = Microsoft.Win32.Registry.Users
             End Select
             ' The key is opened read-only, so this check needs no write access.
@@ -103,7 +104,7 @@ Module APIWin32
                 Case -2147483648L : rkKeyRoot = Microsoft.Win32.Registry.ClassesRoot
                 Case -2147483647L : rkKeyRoot = Microsoft.Win32.Registry.CurrentUser
                 Case -2147483646L : rkKeyRoot = Microsoft.Win32.Registry.LocalMachine
-                    If IntPtr.Size = 8 Then KeyName = KeyName.ToLower.Replace("software", "SOFTWARE\Wow6432Node")
+                    If IntPtr.Size = 8 Then KeyName = Replace(KeyName.ToLower, "software", "SOFTWARE\Wow6432Node", 1, 1)
                 Case -2147483645L : rkKeyRoot = Microsoft.Win32.Registry.Users
             End Select
             rkKeyName = rkKeyRoot.OpenSubKey(KeyName, True)
@@ -116,6 +117,7 @@ Module APIWin32
         Catch ex As Exception
             If gDevelopper Then objFLog.Addlog(" =====> Error(UpdateKey). Error: " & ex.Message)
         Finally
+            If rkKeyName IsNot Nothing Then rkKeyName.Close()
             rkKeyRoot.Close()
         End Try
     End Function

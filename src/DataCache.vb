@@ -328,7 +328,7 @@ Public Class DataCache
             ' Rebuilding the Date drops fractions of a second, and the format below drops the
             ' seconds, so a run at 14:05:59 is stored as 14:05.
             Date1 = New Date(DateTime.Now.Year, DateTime.Now.Month, DateTime.Now.Day, DateTime.Now.Hour, DateTime.Now.Minute, DateTime.Now.Second)
-            strkeyChange = Date1.ToString("MM/dd/yyyy HH:mm").Replace("-", "/")
+            strkeyChange = Date1.ToString("MM/dd/yyyy HH:mm", Globalization.CultureInfo.InvariantCulture).Replace("-", "/")
             UpdateKey(-2147483647L, "Software\Lormevan\4902\Popup", "LastModification", strkeyChange)
         Catch oErr As Exception
             If gDevelopper Then objFLog.Addlog(" =====> Error (UpdateKeyChange): " & oErr.Message & " in " & Err.Source)
@@ -743,10 +743,10 @@ Public Class DataCache
                     mDataAdapter2 = New OdbcDataAdapter("SELECT * FROM TStoreID", cnODBC)
                     mDataAdapter2.Fill(dSet2, "TStoreID")
 
-                    ' Reading back the last row assumes the row just inserted comes last in the
-                    ' SELECT result.
-                    gPstFiles(i).Index = Convert.ToString(dSet2.Tables("TStoreID").Rows(dSet2.Tables("TStoreID").Rows.Count - 1).Item("Index"))
-                    gPstFiles(i).StoreID = Convert.ToString(dSet2.Tables("TStoreID").Rows(dSet2.Tables("TStoreID").Rows.Count - 1).Item("StoreID"))
+                    ' The row just inserted is the one with the highest Index, wherever the SELECT
+                    ' returns it.
+                    gPstFiles(i).Index = Convert.ToString(dSet2.Tables("TStoreID").Select("", "[Index] DESC")(0).Item("Index"))
+                    gPstFiles(i).StoreID = Convert.ToString(dSet2.Tables("TStoreID").Select("", "[Index] DESC")(0).Item("StoreID"))
 
                     If gDevelopper Then objFLog.Addlog("    Index  =" & gPstFiles(i).Index)
                     If gDevelopper Then objFLog.Addlog("    StoreId=" & gPstFiles(i).StoreID)
@@ -786,8 +786,8 @@ Public Class DataCache
                         mDataAdapter2 = New OdbcDataAdapter("SELECT * FROM TStoreID", cnODBC)
                         mDataAdapter2.Fill(dSet2, "TStoreID")
 
-                        gPstFiles(i).Index = Convert.ToString(dSet2.Tables("TStoreID").Rows(dSet2.Tables("TStoreID").Rows.Count - 1).Item("Index"))
-                        gPstFiles(i).StoreID = Convert.ToString(dSet2.Tables("TStoreID").Rows(dSet2.Tables("TStoreID").Rows.Count - 1).Item("StoreID"))
+                        gPstFiles(i).Index = Convert.ToString(dSet2.Tables("TStoreID").Select("", "[Index] DESC")(0).Item("Index"))
+                        gPstFiles(i).StoreID = Convert.ToString(dSet2.Tables("TStoreID").Select("", "[Index] DESC")(0).Item("StoreID"))
 
                         If gDevelopper Then objFLog.Addlog("    Index  =" & gPstFiles(i).Index)
                         If gDevelopper Then objFLog.Addlog("    StoreId=" & gPstFiles(i).StoreID)
@@ -848,10 +848,14 @@ Public Class DataCache
         Try
             Dim oStoreID As String = GetStoreIDFromContact(Item)
             ' Deleting the contact's old rows first stops a changed contact from keeping numbers
-            ' it no longer has. cnODBC must already be open here, because this path does not open
-            ' it.
+            ' it no longer has. cnODBC is opened here when closed, as the cache window closes it.
             If DeleteBefore Then
                 Dim oCmd As OdbcCommand
+
+                If cnODBC.State = ConnectionState.Closed Then
+                    cnODBC.ConnectionString = "DSN=connec00;UID=admin;PWD=;"
+                    cnODBC.Open()
+                End If
 
                 'Delete contact first
                 oCmd = New OdbcCommand()

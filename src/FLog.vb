@@ -82,7 +82,7 @@ Public Class FLog
         Dim pos As Integer
 
         If DevFile = True Then
-            Print(fileNum, s)
+            File.AppendAllText(fileLog, s & Environment.NewLine)
         Else
             pos = LLog.Items.Add(s)
             LLog.SelectedIndex = pos

@@ -15,12 +15,14 @@ Partial Public NotInheritable Class OutlookAddIn
     Private WithEvents OTimer As New System.Windows.Forms.Timer
 
     ''' <summary>
-    ''' Items of the watched contact folder: their add, change and remove events update the cache.
+    ''' Items of each watched contact folder, by the folder's EntryID: their add, change and remove
+    ''' events update the cache.
     ''' </summary>
-    Private WithEvents OutlookContactItems As Outlook.Items
+    Private OutlookContactItems As New System.Collections.Generic.Dictionary(Of String, Outlook.Items)
     ''' <summary>
     ''' The session's stores (Pst) and the folders of the default store's root (myOlFolders). Their
-    ''' events are hooked with AddHandler, so they still fire once these references are released.
+    ''' events are hooked with AddHandler, and they are kept until OnBeginShutdown, as Outlook raises
+    ''' no more events on a collection once it is released.
     ''' </summary>
     Private Pst As Outlook.Folders
     Private myOlFolders As Outlook.Folders
@@ -59,7 +61,9 @@ Partial Public NotInheritable Class OutlookAddIn
             Dim myProcesses As System.Diagnostics.Process() = System.Diagnostics.Process.GetProcessesByName("outlook")
             If myProcesses.Length > 0 Then
                 For Each myProcess In myProcesses
-                    myProcess.Kill()
+                    ' The Outlook that runs the add-in is already quitting. Any other one is asked
+                    ' to close, not killed.
+                    If myProcess.Id <> System.Diagnostics.Process.GetCurrentProcess.Id Then myProcess.CloseMainWindow()
                 Next
             End If
         Catch ex As Exception
@@ -289,9 +293,7 @@ Partial Public NotInheritable Class OutlookAddIn
 
             gDataCache = Nothing
             gNameSpace = Nothing
-            Pst = Nothing
             MyFolder = Nothing
-            myOlFolders = Nothing
 
         Catch ex As Exception
             If gDevelopper Then objFLog.Addlog(" =====> Error(InitHandler): Error in " & Err.Source & ": " & ex.Message & vbCrLf)
@@ -310,17 +312,17 @@ Partial Public NotInheritable Class OutlookAddIn
     ''' <summary>
     ''' Outlook's ItemRemove event passes no item, so nothing here identifies the removed contact.
     ''' </summary>
-    Private Sub Items_ItemRemove() Handles OutlookContactItems.ItemRemove
+    Private Sub Items_ItemRemove()
         RemoveContactItem()
     End Sub
 
-    Private Sub Items_ItemChange(ByVal item As Object) Handles OutlookContactItems.ItemChange
+    Private Sub Items_ItemChange(ByVal item As Object)
         If Not (item Is Nothing) Then
             ChangeContactItem(item)
         End If
     End Sub
 
-    Private Sub Items_ItemAdd(ByVal item As Object) Handles OutlookContactItems.ItemAdd
+    Private Sub Items_ItemAdd(ByVal item As Object)
         If Not (item Is Nothing) Then
             AddContactItem(item)
         End If
@@ -363,8 +365,7 @@ Partial Public NotInheritable Class OutlookAddIn
     End Sub
 
     ''' <summary>
-    ''' Watches the contact folders selected in the registry, as SetFolder does in all-folders mode:
-    ''' each one replaces the previous value of OutlookContactItems.
+    ''' Watches the contact folders selected in the registry, as SetFolder does in all-folders mode.
     ''' </summary>
     Private Sub SetEventsOnFolderSelected()
         Dim i As Integer
@@ -374,13 +375,24 @@ Partial Public NotInheritable Class OutlookAddIn
             For i = 1 To NbFoldersSelected
                 Folder = gNameSpace.GetFolderFromID(EntryIDSelected(i), StoreIDSelected(i))
                 If gDevelopper Then objFLog.Addlog("SetEventsOnFolderSelected : '" & Folder.FolderPath & "' selected" & " (no " & i & ").")
-                OutlookContactItems = Folder.Items
+                WatchContactItems(Folder)
             Next
         Catch ex As Exception
             If gDevelopper Then objFLog.Addlog(" =====> Error(SetEventsOnFolderSelected): " & ex.Message & " in " & Err.Source)
         Finally
             Folder = Nothing
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Hooks the add, change and remove events of the folder's items, once for each folder.
+    ''' </summary>
+    Private Sub WatchContactItems(ByVal Folder As Outlook.MAPIFolder)
+        If OutlookContactItems.ContainsKey(Folder.EntryID) Then Exit Sub
+        OutlookContactItems.Add(Folder.EntryID, Folder.Items)
+        AddHandler OutlookContactItems(Folder.EntryID).ItemAdd, AddressOf Items_ItemAdd
+        AddHandler OutlookContactItems(Folder.EntryID).ItemChange, AddressOf Items_ItemChange
+        AddHandler OutlookContactItems(Folder.EntryID).ItemRemove, AddressOf Items_ItemRemove
     End Sub
 
     ''' <summary>
@@ -405,8 +417,8 @@ Partial Public NotInheritable Class OutlookAddIn
                         If gDevelopper Then objFLog.Addlog("SetFolder : '" & Folder.FolderPath & "' not selected.")
                     Else
                         If gDevelopper Then objFLog.Addlog("SetFolder : '" & Folder.FolderPath & "' selected" & " (no " & Index & ").")
-                        ' Each selected folder replaces the previous value of OutlookContactItems.
-                        OutlookContactItems = Folder.Items
+                        ' Each selected folder is watched along with the ones before it.
+                        WatchContactItems(Folder)
                         Index = Index + 1
                     End If
                 Else
@@ -488,7 +500,7 @@ Partial Public NotInheritable Class OutlookAddIn
                     If Len(confighanged) > 0 Then
                         If confighanged <> "0" Then
                             If gDevelopper Then objFLog.Addlog("    Set event on SBC contacts folder...")
-                            OutlookContactItems = Folder.Items
+                            WatchContactItems(Folder)
                             APIWin32.UpdateKey(-2147483647, "Software\Lormevan\4902\Popup\outlook98", "IsNewSBCFolder", "0")
                         End If
                     End If
@@ -530,10 +542,11 @@ Partial Public NotInheritable Class OutlookAddIn
                         builder = New OdbcCommandBuilder(dataAdapter)
                         dataAdapter.Update(rs, "TStoreID")
                         ' A new DataSet keeps the refill from merging with the row just added. The
-                        ' Index the database assigned is then read from the last row.
+                        ' Index the database assigned is then read from the row with the highest
+                        ' Index.
                         rs = New DataSet
                         dataAdapter.Fill(rs, "TStoreID")
-                        gPstFiles(i).Index = Convert.ToString(rs.Tables("TStoreID").Rows(rs.Tables("TStoreID").Rows.Count - 1)("Index"))
+                        gPstFiles(i).Index = Convert.ToString(rs.Tables("TStoreID").Select("", "[Index] DESC")(0)("Index"))
                         gPstFiles(i).StoreID = Folder.StoreID
 
                         Exit For

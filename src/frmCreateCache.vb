@@ -9,10 +9,15 @@ Imports Outlook = Microsoft.Office.Interop.Outlook
 Public Class frmCreateCache
     Private deb
     Public NewCache As Boolean
+    ''' <summary>
+    ''' Set when Start closes the form: a close called from code also reports UserClosing.
+    ''' </summary>
+    Private StartDone As Boolean
 
     Private Sub frmCreateCache_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
-        ' A user close is cancelled, so the refresh below runs only for other close reasons.
-        If e.CloseReason = CloseReason.UserClosing Then
+        ' A user close is cancelled, so the refresh below runs only when Start or the system closes
+        ' the form.
+        If e.CloseReason = CloseReason.UserClosing And Not StartDone Then
             ' The form is closing due to the user clicking X.
             e.Cancel = True
         Else
@@ -20,7 +25,7 @@ Public Class frmCreateCache
             Try
                 If Not cnODBC Is Nothing Then
                     cnODBC.Close()
-                    cnODBC = Nothing
+                    cnODBC = New OdbcConnection
                 End If
 
                 If gDevelopper = True Then
@@ -43,7 +48,7 @@ Public Class frmCreateCache
             Finally
                 If Not cnODBC Is Nothing Then
                     cnODBC.Close()
-                    cnODBC = Nothing
+                    cnODBC = New OdbcConnection
                 End If
             End Try
 
@@ -142,6 +147,7 @@ Public Class frmCreateCache
         Finally
             ' Runs on success and failure alike. DoEvents lets the close be processed before the
             ' Outlook references are cleared.
+            StartDone = True
             Me.Close()
             Application.DoEvents()
             cFolder = Nothing

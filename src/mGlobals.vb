@@ -118,7 +118,7 @@ Module mGlobals
             position = position + Len(Field)    ' first char of value
             endpos = InStr(position, data, SEPARATOR)  ' last char of value
             If (endpos = 0) Then
-                endpos = Len(data)               ' separator not found
+                endpos = Len(data) + 1           ' separator not found
             End If
 
             value = Mid$(data, position, endpos - position)	' return value
@@ -128,7 +128,7 @@ Module mGlobals
     End Function
 
     ''' <summary>
-    ''' Wraps #, [ and ? in brackets so they match literally in pattern syntax that treats them as
+    ''' Wraps #, [, ? and * in brackets so they match literally in pattern syntax that treats them as
     ''' wildcards, as VB Like does. Example: "12#3" becomes "12[#]3".
     ''' </summary>
     Public Function sTradSqlStr(sNumber As String) As String
@@ -146,6 +146,8 @@ Module mGlobals
                 s &= "[[]"
             ElseIf a = "?" Then
                 s &= "[?]"
+            ElseIf a = "*" Then
+                s &= "[*]"
             Else
                 s &= a
             End If

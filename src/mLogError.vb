@@ -111,7 +111,11 @@ Module mLogError
             FileClose(FFile)
 
         Catch ex As Exception
-
+            ' The file is closed even when the write failed. A close that fails too is ignored.
+            Try
+                FileClose(FFile)
+            Catch
+            End Try
         End Try
     End Sub
 

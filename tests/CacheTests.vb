@@ -36,6 +36,19 @@ Public Class CacheTests
     End Sub
 
     <Fact>
+    Public Sub FirstBuildThatFailsClosesItsWindowAndReloadsTheCache()
+        Dim run As New HostRun
+        Dim host As Process = run.Start(HostRun.Mailbox, run.Settings & Selection.Replace("Archives\\Contacts", "Archives\\Gone"), "End of frmCreateCache.start()")
+        Dim tree As String = HostRun.Windows()
+        run.Finish(host)
+
+        Assert.DoesNotContain("Synchronizing with Microsoft Outlook", tree)
+        Dim log As String = run.ReadLog("addin.log")
+        Assert.InRange(log.IndexOf("RefreshPst()"), log.IndexOf("Error(frmCreateCache-START)"), log.IndexOf("End of frmCreateCache.start()"))
+        Assert.Equal(MartinAndDurand, run.Cache())
+    End Sub
+
+    <Fact>
     Public Sub ConfigChangedBuildsTheCacheAgain()
         Dim run As New HostRun
         run.Run(HostRun.Mailbox, run.Settings, "End of frmCreateCache.start()")
@@ -68,6 +81,15 @@ Public Class CacheTests
         Dim refreshed As List(Of String) = run.Cache()
         run.Run(edited, settings, "No cache Update...")
         Assert.Equal(refreshed, run.Cache())
+    End Sub
+
+    <Fact>
+    Public Sub LaterStartFindsTheChangedContactsWhereDatesTakeDots()
+        Dim run As New HostRun With {.Locale = "de_DE.UTF-8"}
+        run.Run(HostRun.Mailbox, run.Settings, "End of frmCreateCache.start()")
+        run.Run(HostRun.Mailbox.Replace("MobileTelephoneNumber=06 12", "MobileTelephoneNumber=06 34 | LastModificationTime=01/01/2099 00:00"), run.Settings, "Updating Cache...")
+
+        Assert.Contains("0634|\\Personal Folders\Contacts#1|1|Martin, Anne", run.Cache())
     End Sub
 
 End Class

@@ -1,8 +1,7 @@
 Imports Xunit
 
 ''' <summary>
-''' Outlook events after the first build. With all folders selected, the watched contact folder is
-''' the last one the walk selects, \\Personal Folders\Contacts\Family.
+''' Outlook events after the first build, on the contact folders the walk or the registry selects.
 ''' </summary>
 Public Class EventTests
 
@@ -22,11 +21,13 @@ Public Class EventTests
         Assert.Equal({"0102|1|Roux", "0701|1|Roux"}, RowsOf(run, "\\Personal Folders\Contacts\Family#2"))
     End Sub
 
-    <Fact>
-    Public Sub ChangedContactReplacesItsNumbers()
-        Dim run As HostRun = RunWith("", "change | \\Personal Folders\Contacts\Family#1 | CompanyMainTelephoneNumber=0900 | MobileTelephoneNumber=06 77")
+    <Theory>
+    <InlineData("")>
+    <InlineData(CacheTests.Selection)>
+    Public Sub ChangedContactReplacesItsNumbers(ByVal selection As String)
+        Dim run As HostRun = RunWith(selection, "change | \\Personal Folders\Contacts#1 | BusinessTelephoneNumber= | MobileTelephoneNumber=06 77")
 
-        Assert.Equal({"0900|1|Reception", "0677|1|Reception"}, RowsOf(run, "\\Personal Folders\Contacts\Family#1"))
+        Assert.Equal({"0677|1|Martin, Anne"}, RowsOf(run, "\\Personal Folders\Contacts#1"))
     End Sub
 
     <Fact>
@@ -84,8 +85,13 @@ Public Class EventTests
 
     <Fact>
     Public Sub QuitShutsTheAddinDown()
-        Dim run As HostRun = RunWith("")
+        ' The host runs under Outlook's own process name.
+        For Each name As String In {".exe", ".exe.config"}
+            IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "OutlookHost" & name), IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "outlook" & name), True)
+        Next
+        Dim run As New HostRun With {.Program = "outlook.exe"}
 
+        Assert.Equal(0, run.Finish(run.Start(HostRun.Mailbox, run.Settings, "End of frmCreateCache.start()")))
         Assert.Contains("IDTExtensibility2_OnBeginShutdown", run.ReadLog("addin.log"))
         Assert.Equal("0", run.Reg("SynchroInProgress"))
     End Sub

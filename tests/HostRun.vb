@@ -9,6 +9,9 @@ Imports System.Xml.Linq
 ''' </summary>
 Public Class HostRun
     Public ReadOnly Home As String = Path.Combine(Path.GetTempPath(), "pimtest-" & Guid.NewGuid.ToString("N"))
+    ''' <summary>The host's file, beside the tests, and its locale (LC_ALL) when set.</summary>
+    Public Program As String = "OutlookHost.exe"
+    Public Locale As String
 
     Public Const Mailbox As String =
         "store | Personal Folders" & vbLf &
@@ -53,7 +56,7 @@ Public Class HostRun
         File.WriteAllText(Path.Combine(Home, "mailbox.txt"), mailboxText)
         File.WriteAllText(Path.Combine(Home, "settings.reg"), regText)
         Dim markersBefore As Integer = Count(marker)
-        Dim info As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "OutlookHost.exe") & """ mailbox.txt settings.reg")
+        Dim info As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, Program) & """ mailbox.txt settings.reg")
         info.WorkingDirectory = Home
         info.UseShellExecute = False
         info.RedirectStandardInput = True
@@ -61,6 +64,7 @@ Public Class HostRun
         info.EnvironmentVariables("MONO_REGISTRY_PATH") = Path.Combine(Home, "machine")
         info.EnvironmentVariables("ODBCINI") = Path.Combine(Home, ".odbc.ini")
         info.EnvironmentVariables("MONO_IOMAP") = "all"
+        If Locale IsNot Nothing Then info.EnvironmentVariables("LC_ALL") = Locale
         Start = Process.Start(info)
         Dim limit As Date = Now.AddSeconds(60)
         Do While Count(marker) = markersBefore
@@ -87,6 +91,12 @@ Public Class HostRun
     Public Sub Run(ByVal mailboxText As String, ByVal regText As String, ByVal marker As String, ByVal ParamArray lines As String())
         Finish(Start(mailboxText, regText, marker), lines)
     End Sub
+
+    ''' <summary>The display's windows, as xwininfo lists them.</summary>
+    Public Shared Function Windows() As String
+        Dim xwininfo As Process = Process.Start(New ProcessStartInfo("xwininfo", "-root -tree") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Return xwininfo.StandardOutput.ReadToEnd
+    End Function
 
     Public Function ReadLog(ByVal name As String) As String
         Dim file As String = Path.Combine(Home, name)

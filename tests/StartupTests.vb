@@ -47,8 +47,7 @@ Public Class StartupTests
     Public Sub WindowModeShowsTheLogWindow()
         Dim run As New HostRun
         Dim host As Process = run.Start(HostRun.Mailbox, run.Settings.Replace("""Developper""=""2""", """Developper""=""1"""), "End of frmCreateCache.start()")
-        Dim windows As Process = Process.Start(New ProcessStartInfo("xwininfo", "-root -tree") With {.UseShellExecute = False, .RedirectStandardOutput = True})
-        Dim tree As String = windows.StandardOutput.ReadToEnd
+        Dim tree As String = HostRun.Windows()
         run.Finish(host)
 
         Assert.Contains("""PIMDriver Log""", tree)
