@@ -328,7 +328,7 @@ Public Class DataCache
             ' Rebuilding the Date drops fractions of a second, and the format below drops the
             ' seconds, so a run at 14:05:59 is stored as 14:05.
             Date1 = New Date(DateTime.Now.Year, DateTime.Now.Month, DateTime.Now.Day, DateTime.Now.Hour, DateTime.Now.Minute, DateTime.Now.Second)
-            strkeyChange = Date1.ToString("MM/dd/yyyy HH:mm", Globalization.CultureInfo.InvariantCulture).Replace("-", "/")
+            strkeyChange = Date1.ToString("MM/dd/yyyy HH:mm", Globalization.CultureInfo.InvariantCulture)
             UpdateKey(-2147483647L, "Software\Lormevan\4902\Popup", "LastModification", strkeyChange)
         Catch oErr As Exception
             If gDevelopper Then objFLog.Addlog(" =====> Error (UpdateKeyChange): " & oErr.Message & " in " & Err.Source)

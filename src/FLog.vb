@@ -8,7 +8,6 @@ Public Class FLog
 
     Dim mvarTime As Date
     Dim DevFile As Boolean
-    Dim fileNum As Integer
     Dim fileLog As String
 
     ''' <summary>
