@@ -13,8 +13,8 @@ Module APIWin32
                 ' These are the Win32 HKEY constants as signed 32-bit values: 0x80000000 is
                 ' -2147483648 (HKEY_CLASSES_ROOT), up to 0x80000003 (HKEY_USERS).
                 Case -2147483648L : rkKeyRoot = Microsoft.Win32.Registry.ClassesRoot
-                Case -2147483647L : rkKeyRoot = Microsoft.Win32.Registry.CurrentUser
-                Case -2147483646L : rkKeyRoot = Microsoft.Win32.Registry.LocalMachine
+                Case HKEY_CURRENT_USER : rkKeyRoot = Microsoft.Win32.Registry.CurrentUser
+                Case HKEY_LOCAL_MACHINE : rkKeyRoot = Microsoft.Win32.Registry.LocalMachine
                     ' A 64-bit process sees the native view, so the path is moved under
                     ' Wow6432Node to reach the 32-bit view: only its first "software" is replaced.
                     ' The whole path is lowercased, which lookup tolerates because registry key
@@ -46,8 +46,8 @@ Module APIWin32
         Try
             Select Case KeyRoot
                 Case -2147483648L : rkKeyRoot = Microsoft.Win32.Registry.ClassesRoot
-                Case -2147483647L : rkKeyRoot = Microsoft.Win32.Registry.CurrentUser
-                Case -2147483646L : rkKeyRoot = Microsoft.Win32.Registry.LocalMachine
+                Case HKEY_CURRENT_USER : rkKeyRoot = Microsoft.Win32.Registry.CurrentUser
+                Case HKEY_LOCAL_MACHINE : rkKeyRoot = Microsoft.Win32.Registry.LocalMachine
                     If IntPtr.Size = 8 Then KeyName = Replace(KeyName.ToLower, "software", "SOFTWARE\Wow6432Node", 1, 1)
                 Case -2147483645L : rkKeyRoot = Microsoft.Win32.Registry.Users
             End Select
@@ -75,8 +75,8 @@ Module APIWin32
         Try
             Select Case KeyRoot
                 Case -2147483648L : rkKeyRoot = Microsoft.Win32.Registry.ClassesRoot
-                Case -2147483647L : rkKeyRoot = Microsoft.Win32.Registry.CurrentUser
-                Case -2147483646L : rkKeyRoot = Microsoft.Win32.Registry.LocalMachine
+                Case HKEY_CURRENT_USER : rkKeyRoot = Microsoft.Win32.Registry.CurrentUser
+                Case HKEY_LOCAL_MACHINE : rkKeyRoot = Microsoft.Win32.Registry.LocalMachine
                     If IntPtr.Size = 8 Then KeyName = Replace(KeyName.ToLower, "software", "SOFTWARE\Wow6432Node", 1, 1)
                 Case -2147483645L : rkKeyRoot = Microsoft.Win32.Registry.Users
             End Select
@@ -102,8 +102,8 @@ Module APIWin32
         Try
             Select Case KeyRoot
                 Case -2147483648L : rkKeyRoot = Microsoft.Win32.Registry.ClassesRoot
-                Case -2147483647L : rkKeyRoot = Microsoft.Win32.Registry.CurrentUser
-                Case -2147483646L : rkKeyRoot = Microsoft.Win32.Registry.LocalMachine
+                Case HKEY_CURRENT_USER : rkKeyRoot = Microsoft.Win32.Registry.CurrentUser
+                Case HKEY_LOCAL_MACHINE : rkKeyRoot = Microsoft.Win32.Registry.LocalMachine
                     If IntPtr.Size = 8 Then KeyName = Replace(KeyName.ToLower, "software", "SOFTWARE\Wow6432Node", 1, 1)
                 Case -2147483645L : rkKeyRoot = Microsoft.Win32.Registry.Users
             End Select

@@ -114,14 +114,14 @@ Public Class DataCache
         Try
             If gDevelopper Then objFLog.Addlog("Reading registry...")
 
-            mvarModificationDate = GetKeyValue(-2147483647L, "Software\Lormevan\4902\Popup", "LastModification")
+            mvarModificationDate = GetKeyValue(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup", "LastModification")
             If gDevelopper Then objFLog.Addlog("LastModifKey = " & mvarModificationDate)
 
             If mvarModificationDate = "" Then
                 ' With no stored time, the 1900 default makes the filter match every contact, so
                 ' the first check always finds changes.
                 mvarModificationDate = "01/01/1900 00:00"
-                UpdateKey(-2147483647L, "Software\Lormevan\4902\Popup", "LastModification", mvarModificationDate)
+                UpdateKey(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup", "LastModification", mvarModificationDate)
             End If
             ' In a custom format "/" becomes the current culture's date separator, so text written
             ' under a culture that uses "-" reads as "MM-dd-yyyy HH:mm". This puts it back into
@@ -329,7 +329,7 @@ Public Class DataCache
             ' seconds, so a run at 14:05:59 is stored as 14:05.
             Date1 = New Date(DateTime.Now.Year, DateTime.Now.Month, DateTime.Now.Day, DateTime.Now.Hour, DateTime.Now.Minute, DateTime.Now.Second)
             strkeyChange = Date1.ToString("MM/dd/yyyy HH:mm", Globalization.CultureInfo.InvariantCulture)
-            UpdateKey(-2147483647L, "Software\Lormevan\4902\Popup", "LastModification", strkeyChange)
+            UpdateKey(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup", "LastModification", strkeyChange)
         Catch oErr As Exception
             If gDevelopper Then objFLog.Addlog(" =====> Error (UpdateKeyChange): " & oErr.Message & " in " & Err.Source)
         End Try

@@ -27,8 +27,8 @@ Module GlobCode
             Dim storeId As String = String.Empty
 
 
-            entryId = APIWin32.GetKeyValue(-2147483647, "Software\Lormevan\4902\Popup\drvout00folder", "entryId1")
-            storeId = APIWin32.GetKeyValue(-2147483647, "Software\Lormevan\4902\Popup\drvout00folder", "storeId1")
+            entryId = APIWin32.GetKeyValue(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup\drvout00folder", "entryId1")
+            storeId = APIWin32.GetKeyValue(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup\drvout00folder", "storeId1")
 
             If Not entryId Is String.Empty And Not storeId Is String.Empty Then
 
@@ -79,7 +79,7 @@ Module GlobCode
         End If
 
         StopAddin = True
-        strValue = APIWin32.GetKeyValue(-2147483647, "Software\Lormevan\4902\Popup", "PIMdriver")
+        strValue = APIWin32.GetKeyValue(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup", "PIMdriver")
         If Not strValue Is String.Empty Then
             iLen = Len(strValue) - 1
             bFound = False
@@ -132,9 +132,9 @@ Module GlobCode
             ' empty ends the list. EntryIDSelected and StoreIDSelected are filled from index 1, so
             ' they must hold index 16.
             For iLoop = 1 To 16
-                strEntryID = APIWin32.GetKeyValue(-2147483647, "Software\Lormevan\4902\Popup\drvout00folder", "entryId" & Format(iLoop, ""))
-                strStoreID = APIWin32.GetKeyValue(-2147483647, "Software\Lormevan\4902\Popup\drvout00folder", "storeId" & Format(iLoop, ""))
-                strValue = APIWin32.GetKeyValue(-2147483647, "Software\Lormevan\4902\Popup\drvout00folder", "selectId" & Format(iLoop, ""))
+                strEntryID = APIWin32.GetKeyValue(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup\drvout00folder", "entryId" & Format(iLoop, ""))
+                strStoreID = APIWin32.GetKeyValue(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup\drvout00folder", "storeId" & Format(iLoop, ""))
+                strValue = APIWin32.GetKeyValue(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup\drvout00folder", "selectId" & Format(iLoop, ""))
 
                 If Len(strEntryID) = 0 And Len(strStoreID) = 0 Then
                     Exit For
@@ -176,7 +176,7 @@ Module GlobCode
             NbFoldersSelected = -1
 
             'update key to force driver calling code to reconfigure popup
-            APIWin32.UpdateKey(-2147483647, "Software\Lormevan\4902\Popup", "InitPSTnumber", gNameSpace.Folders.Count)
+            APIWin32.UpdateKey(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup", "InitPSTnumber", gNameSpace.Folders.Count)
 
 
         End If
@@ -201,7 +201,7 @@ Module GlobCode
         End If
 
         'read a limit in the registry
-        strLimit = APIWin32.GetKeyValue(-2147483647, "Software\Lormevan\4902\Popup", "LimitPST")
+        strLimit = APIWin32.GetKeyValue(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup", "LimitPST")
         ' Example: PSTcount 150 with LimitPST "40" gives 40. With LimitPST "200" it gives 100. A
         ' non-numeric LimitPST reads as 0 through Val and so gives 0.
         If Len(Trim(strLimit)) <> 0 Then
@@ -307,7 +307,7 @@ Module GlobCode
             oBalloon.Show()
             ' Read once the balloon has been shown. A ticked box writes DisableAddinMsg = 1.
             If oBalloon.Checkboxes(1).Checked Then
-                APIWin32.UpdateKey(-2147483647, "Software\Lormevan\4902\Popup", "DisableAddinMsg", 1)
+                APIWin32.UpdateKey(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup", "DisableAddinMsg", 1)
             End If
         End If
     End Sub

@@ -54,7 +54,7 @@ Partial Public NotInheritable Class OutlookAddIn
             ' Only an active add-in sets SynchroInProgress, so only an active add-in clears it
             ' here.
             If (StopAddin() = False) Then
-                APIWin32.UpdateKey(-2147483647, "Software\Lormevan\4902\Popup", "SynchroInProgress", "0")
+                APIWin32.UpdateKey(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup", "SynchroInProgress", "0")
             End If
 
             Dim myProcess As System.Diagnostics.Process
@@ -89,7 +89,7 @@ Partial Public NotInheritable Class OutlookAddIn
         bDeleteDBExists = False
         ' A Developper value of "1" only shows the log window. Logging itself still depends on
         ' gDevelopper.
-        lRegKey = APIWin32.GetKeyValue(-2147483647, "Software\Lormevan\4902\Popup", "Developper")
+        lRegKey = APIWin32.GetKeyValue(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup", "Developper")
         If lRegKey = "1" Then
             objFLog.Show()
         End If
@@ -99,11 +99,11 @@ Partial Public NotInheritable Class OutlookAddIn
 
         Dim lRet As Long
         If (StopAddin() = False) Then
-            strPIMphonyCompleteName = APIWin32.GetKeyValue(-2147483646, "Software\Lormevan\4902\Install", "4902Name")
+            strPIMphonyCompleteName = APIWin32.GetKeyValue(HKEY_LOCAL_MACHINE, "Software\Lormevan\4902\Install", "4902Name")
             ' A missing or blank install value falls back to this default name. The short name
             ' below works the same way.
             If strPIMphonyCompleteName.Trim.Length = 0 Then strPIMphonyCompleteName = "Lormevan PIMphony"
-            strPIMphonyShortName = APIWin32.GetKeyValue(-2147483646, "Software\Lormevan\4902\Install", "4902ShortName")
+            strPIMphonyShortName = APIWin32.GetKeyValue(HKEY_LOCAL_MACHINE, "Software\Lormevan\4902\Install", "4902ShortName")
             If strPIMphonyShortName.Trim.Length = 0 Then strPIMphonyShortName = "PIMphony"
 
 
@@ -113,10 +113,10 @@ Partial Public NotInheritable Class OutlookAddIn
 
             ' The data path is kept in the registry. When it is computed from DataPath, it is
             ' written back so InitHandler reads the same path.
-            Apppath_startup = APIWin32.GetKeyValue(-2147483647, "Software\Lormevan\4902\Popup", "AppData")
+            Apppath_startup = APIWin32.GetKeyValue(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup", "AppData")
             If Apppath_startup Is String.Empty Then
                 Apppath_startup = DataPath()
-                APIWin32.UpdateKey(-2147483647, "Software\Lormevan\4902\Popup", "AppData", Apppath_startup)
+                APIWin32.UpdateKey(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup", "AppData", Apppath_startup)
                 If gDevelopper Then objFLog.Addlog("Updating the Appdata value in Registry")
             End If
 
@@ -163,11 +163,11 @@ Partial Public NotInheritable Class OutlookAddIn
             If gDevelopper Then objFLog.Addlog("======= SYNCHRO FLAG SET =======")
             ' This flag stays at "1" until InitHandler finishes. InitHandler clears it on both its
             ' success and its error path.
-            APIWin32.UpdateKey(-2147483647, "Software\Lormevan\4902\Popup", "SynchroInProgress", "1")
+            APIWin32.UpdateKey(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup", "SynchroInProgress", "1")
             ' A ConfigChanged value of "1" asks for a fresh database. The lock file is deleted
             ' before the database file. With the .mdb gone, InitHandler takes its first-launch
             ' branch and builds the cache again.
-            If APIWin32.GetKeyValue(-2147483647, "Software\Lormevan\4902\Popup\drvout00folder", "ConfigChanged") = "1" Then
+            If APIWin32.GetKeyValue(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup\drvout00folder", "ConfigChanged") = "1" Then
                 If gDevelopper Then objFLog.Addlog(" Delete File connec00.mdb to REINITIALIZE THE DATABASE")
                 Try
                     If System.IO.File.Exists(Apppath_startup + "\connec00.ldb") Then
@@ -188,7 +188,7 @@ Partial Public NotInheritable Class OutlookAddIn
                     bDeleteDBExists = True
                 End Try
                 ' ConfigChanged is cleared only when neither delete raised an exception.
-                If Not bDeleteDBExists Then APIWin32.UpdateKey(-2147483647, "Software\Lormevan\4902\Popup\drvout00folder", "ConfigChanged", "0")
+                If Not bDeleteDBExists Then APIWin32.UpdateKey(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup\drvout00folder", "ConfigChanged", "0")
             End If
             If gDevelopper Then objFLog.Addlog(" Connecting to Outlook...")
             If gDevelopper Then objFLog.Addlog(" Connecting to Outlook...GetNameSpace")
@@ -236,7 +236,7 @@ Partial Public NotInheritable Class OutlookAddIn
         Dim Apppath_initHandler As String
 
         Try
-            Apppath_initHandler = APIWin32.GetKeyValue(-2147483647, "Software\Lormevan\4902\Popup", "AppData")
+            Apppath_initHandler = APIWin32.GetKeyValue(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup", "AppData")
 
             If gDevelopper Then objFLog.Addlog("Apppath_InitHandler :" + Apppath_initHandler)
             If gDevelopper Then objFLog.Addlog("InitHandler()")
@@ -288,8 +288,8 @@ Partial Public NotInheritable Class OutlookAddIn
 
             'Set flag to restore the access of other PIMphony synchros...
             If gDevelopper Then objFLog.Addlog("======= SYNCHRO FLAG RESET =======")
-            APIWin32.UpdateKey(-2147483647, "Software\Lormevan\4902\Popup", "SynchroInProgress", "0")
-            APIWin32.UpdateKey(-2147483647, "Software\Lormevan\4902\Popup\drvout00folder", "AddinRestart", "0")
+            APIWin32.UpdateKey(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup", "SynchroInProgress", "0")
+            APIWin32.UpdateKey(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup\drvout00folder", "AddinRestart", "0")
 
             gDataCache = Nothing
             gNameSpace = Nothing
@@ -298,8 +298,8 @@ Partial Public NotInheritable Class OutlookAddIn
         Catch ex As Exception
             If gDevelopper Then objFLog.Addlog(" =====> Error(InitHandler): Error in " & Err.Source & ": " & ex.Message & vbCrLf)
             If gDevelopper Then objFLog.Addlog("======= SYNCHRO FLAG RESET =======")
-            APIWin32.UpdateKey(-2147483647, "Software\Lormevan\4902\Popup", "SynchroInProgress", "0")
-            APIWin32.UpdateKey(-2147483647, "Software\Lormevan\4902\Popup\drvout00folder", "AddinRestart", "0")
+            APIWin32.UpdateKey(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup", "SynchroInProgress", "0")
+            APIWin32.UpdateKey(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup\drvout00folder", "AddinRestart", "0")
             gDataCache = Nothing
             gNameSpace = Nothing
             MyFolder = Nothing
@@ -496,12 +496,12 @@ Partial Public NotInheritable Class OutlookAddIn
                     CreateCacheForAllPst()
                 Else
                     If gDevelopper Then objFLog.Addlog("  Test if it is SBC one...")
-                    confighanged = APIWin32.GetKeyValue(-2147483647, "Software\Lormevan\4902\Popup\outlook98", "IsNewSBCFolder")
+                    confighanged = APIWin32.GetKeyValue(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup\outlook98", "IsNewSBCFolder")
                     If Len(confighanged) > 0 Then
                         If confighanged <> "0" Then
                             If gDevelopper Then objFLog.Addlog("    Set event on SBC contacts folder...")
                             WatchContactItems(Folder)
-                            APIWin32.UpdateKey(-2147483647, "Software\Lormevan\4902\Popup\outlook98", "IsNewSBCFolder", "0")
+                            APIWin32.UpdateKey(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup\outlook98", "IsNewSBCFolder", "0")
                         End If
                     End If
                 End If
@@ -589,7 +589,7 @@ Partial Public NotInheritable Class OutlookAddIn
 
             If gDevelopper Then objFLog.Addlog("IDTExtensibility2_OnDisconnection")
             OnBeginShutdown()
-            If (StopAddin() = False) Then APIWin32.UpdateKey(-2147483647, "Software\Lormevan\4902\Popup", "SynchroInProgress", "0")
+            If (StopAddin() = False) Then APIWin32.UpdateKey(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup", "SynchroInProgress", "0")
         Catch ex As Exception
             If gDevelopper Then objFLog.Addlog(" =====> Error(OnDisconnection). Error - " & ex.Message)
         Finally

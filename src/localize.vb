@@ -70,7 +70,7 @@ Module localize
         Dim strValue As String
 
         strSection = "Software\Lormevan" & PHONECONFIG_KEY & "\" & PHONE_PARAM_SUBKEY
-        strValue = Trim(APIWin32.GetKeyValue(-2147483647, strSection, LANG_VALUE))
+        strValue = Trim(APIWin32.GetKeyValue(HKEY_CURRENT_USER, strSection, LANG_VALUE))
         lLangNo = Val(strValue)
 
         lCharset = 0
@@ -251,7 +251,7 @@ ErrorHandler:
         Dim strReplace As String
 
         strSection = "Software\Lormevan\4902\Install"
-        strValue = Trim(APIWin32.GetKeyValue(-2147483646, strSection, "LanguageChoice"))
+        strValue = Trim(APIWin32.GetKeyValue(HKEY_LOCAL_MACHINE, strSection, "LanguageChoice"))
 
         If Len(strValue) = 0 Then
             strValue = "0,us,5900,0; 1,fr,5901,0; 2,ger,5902,0; 3,sp,5903,0; 4,hun,5904,238; 5,plk,5905,238; 7,nl,5907,0; 8,it,5909,0"
