@@ -109,8 +109,6 @@ Public Class DataCache
     End Function 'CheckAndDoUpdate
 
     Private Sub ReadModificationDate()
-        Dim oDate As Object
-
         Try
             If gDevelopper Then objFLog.Addlog("Reading registry...")
 
@@ -131,7 +129,7 @@ Public Class DataCache
             ' The parsed value is not kept, so this works only as a format check. Text that does
             ' not parse throws here and the filter line is skipped, so mvarRestrictString keeps
             ' whatever it held before.
-            oDate = Date.ParseExact(mvarModificationDate, "MM/dd/yyyy HH:mm", Globalization.CultureInfo.InvariantCulture)
+            Date.ParseExact(mvarModificationDate, "MM/dd/yyyy HH:mm", Globalization.CultureInfo.InvariantCulture)
             ' Items.Restrict keeps only items whose LastModificationTime is later than the stored
             ' minute, for example "[LastModificationTime] > '01/01/1900 00:00'" with the default.
             mvarRestrictString = "[LastModificationTime] > '" & mvarModificationDate & "'"
@@ -172,19 +170,16 @@ Public Class DataCache
 
     Private Function GetModifiedFromOneFolder(ByVal Folder As Outlook.MAPIFolder, ByVal RestrictString As String) As Boolean
         Dim oRestrictItems
-        Dim oFolder As Outlook.MAPIFolder
 
         GetModifiedFromOneFolder = False
 
         Try
-            oFolder = Folder
-
             ' Folders that do not hold contacts count as unchanged.
-            If oFolder.DefaultItemType = Outlook.OlItemType.olContactItem Then
-                If gDevelopper Then objFLog.Addlog(" ContactFolder  : " & oFolder.FolderPath)
-                oRestrictItems = oFolder.Items.Restrict(RestrictString)
+            If Folder.DefaultItemType = Outlook.OlItemType.olContactItem Then
+                If gDevelopper Then objFLog.Addlog(" ContactFolder  : " & Folder.FolderPath)
+                oRestrictItems = Folder.Items.Restrict(RestrictString)
             Else
-                If gDevelopper Then objFLog.Addlog(" NoContactFolder: " & oFolder.FolderPath)
+                If gDevelopper Then objFLog.Addlog(" NoContactFolder: " & Folder.FolderPath)
                 oRestrictItems = Nothing
             End If
 
@@ -192,7 +187,6 @@ Public Class DataCache
             If IsNothing(oRestrictItems) = False AndAlso oRestrictItems.Count > 0 Then
                 GetModifiedFromOneFolder = True
             End If
-            oFolder = Nothing
             oRestrictItems = Nothing
         Catch oErr As Exception
             If gDevelopper Then objFLog.Addlog(" =====> Error (GetModifiedFromOneFolder): " & oErr.Message & " in " & Err.Source)

@@ -98,10 +98,6 @@ Public Class FLog
             If gDevelopper = True Then
                 If DevFile = True Then
 
-                    Dim mPath As String
-                    mPath = System.IO.Path.Combine(System.AppDomain.CurrentDomain.SetupInformation.ApplicationBase, "PIMOutlookAddin.dll")
-                    mPath = mPath.Replace("PIMOutlookAddin.dll", "")
-
                     Dim Path As String
                     Path = Trim(GetKeyValue(HKEY_LOCAL_MACHINE, "SOFTWARE\Lormevan\4902\Install", "Path"))
 

@@ -129,7 +129,7 @@ Public Class frmCreateCache
                 ' The selection arrays are read from index 1 to NbFoldersSelected. A count of zero
                 ' leaves an empty cache.
                 For i = 1 To NbFoldersSelected
-                    cFolder = CType(gNameSpace.GetFolderFromID(EntryIDSelected(i), StoreIDSelected(i)), Outlook.MAPIFolder)
+                    cFolder = gNameSpace.GetFolderFromID(EntryIDSelected(i), StoreIDSelected(i))
                     gDataCache.AddContactsOfFolder(cFolder, gDataCache.GetIndexFromStoreID(StoreIDSelected(i)))
                 Next
 
