@@ -632,20 +632,20 @@ Public Class DataCache
             If gDevelopper Then objFLog.Addlog("+++++++++ CreateCache +++++++++++ ")
 
             Dim mvarDataPath As String
-            Dim etfPAth As String
+            Dim etfPath As String
             Dim mdbPath As String
 
-            etfPAth = AppPath() & "\connect2013.etf"
+            etfPath = AppPath() & "\connect2013.etf"
 
             mvarDataPath = DataPath()
             mdbPath = mvarDataPath & "\connec00.mdb"
 
-            If File.Exists(etfPAth) Then
+            If File.Exists(etfPath) Then
                 'if connec00 exists then empty tables connec00
                 If gDevelopper Then objFLog.Addlog("Creating mdb file...!!!")
                 ' Overwrites any existing connec00.mdb with the template, so the cache starts from
                 ' the template's contents.
-                File.Copy(etfPAth, mdbPath, True)
+                File.Copy(etfPath, mdbPath, True)
                 SetFileEveryoneAccess(mdbPath)
 
                 If cnODBC.State = ConnectionState.Closed Then
@@ -660,7 +660,7 @@ Public Class DataCache
             Else
                 ' Without the template nothing is copied, opened or shown, and the timestamp is
                 ' not written.
-                MessageBox.Show("Critical Error: File " & etfPAth & " doesn't exist anymore." & Chr(10) & Chr(13) & "Popup can't function correctly without it.", "Critical Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                MessageBox.Show("Critical Error: File " & etfPath & " doesn't exist anymore." & Chr(10) & Chr(13) & "Popup can't function correctly without it.", "Critical Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                 Exit Sub
             End If
 

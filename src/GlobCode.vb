@@ -22,7 +22,7 @@ Module GlobCode
     Public Function isFolderConfigured() As Boolean
         Try
             Dim objOutlook As Outlook.Application
-            Dim obJ As Outlook.MAPIFolder
+            Dim oFolder As Outlook.MAPIFolder
             Dim entryId As String = String.Empty
             Dim storeId As String = String.Empty
 
@@ -41,12 +41,12 @@ Module GlobCode
 
                 ' If the IDs no longer resolve, any error raised here is caught below and the
                 ' result is False.
-                obJ = objOutlook.Session.GetFolderFromID(entryId, storeId)
+                oFolder = objOutlook.Session.GetFolderFromID(entryId, storeId)
 
                 If gDevelopper Then objFLog.Addlog("GFolder:")
-                If Not obJ Is Nothing Then
+                If Not oFolder Is Nothing Then
                     isFolderConfigured = True
-                    obJ = Nothing
+                    oFolder = Nothing
 
                 Else
                     isFolderConfigured = False

@@ -107,32 +107,32 @@ Partial Public NotInheritable Class OutlookAddIn
             If strPIMphonyShortName.Trim.Length = 0 Then strPIMphonyShortName = "PIMphony"
 
 
-            Dim Apppath_startup As String
-            Dim odbc_targetchanged As Boolean
+            Dim AppDataPath As String
+            Dim odbcTargetMatches As Boolean
 
 
             ' The data path is kept in the registry. When it is computed from DataPath, it is
             ' written back so InitHandler reads the same path.
-            Apppath_startup = APIWin32.GetKeyValue(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup", "AppData")
-            If Apppath_startup Is String.Empty Then
-                Apppath_startup = DataPath()
-                APIWin32.UpdateKey(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup", "AppData", Apppath_startup)
+            AppDataPath = APIWin32.GetKeyValue(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup", "AppData")
+            If AppDataPath Is String.Empty Then
+                AppDataPath = DataPath()
+                APIWin32.UpdateKey(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup", "AppData", AppDataPath)
                 If gDevelopper Then objFLog.Addlog("Updating the Appdata value in Registry")
             End If
 
-            If gDevelopper Then objFLog.Addlog("Apppath_startup :" & Apppath_startup)
-            odbc_targetchanged = False
-            ' Here odbc_targetchanged becomes True only when connec00 exists, is of type "MS
+            If gDevelopper Then objFLog.Addlog("Apppath_startup :" & AppDataPath)
+            odbcTargetMatches = False
+            ' Here odbcTargetMatches becomes True only when connec00 exists, is of type "MS
             ' Access;" and already points at the expected file. For example, a path of C:\Data
             ' gives C:\Data\connec00.mdb.
             If ODBCManager.CheckODBCDriverExist("connec00") Then
                 If ODBCManager.CheckODBCType("connec00") = "MS Access;" Then
-                    If ODBCManager.CheckODBCDBQ("connec00") = Apppath_startup + "\connec00.mdb" Then
-                        odbc_targetchanged = True
+                    If ODBCManager.CheckODBCDBQ("connec00") = AppDataPath + "\connec00.mdb" Then
+                        odbcTargetMatches = True
                     Else
                         If gDevelopper Then objFLog.Addlog("Different PIMphony target identified...updating the refernce of connec00.mdb path in ODBC Data source.")
                         Dim lError As String = String.Empty
-                        lError = ODBCManager.UpdateODBCDBQ("connec00", Apppath_startup + "\connec00.mdb")
+                        lError = ODBCManager.UpdateODBCDBQ("connec00", AppDataPath + "\connec00.mdb")
                         If lError IsNot String.Empty Then
                             If gDevelopper Then objFLog.Addlog("  =====> Error(UpdateODBCDBQ). Error - " & lError & "")
                         End If
@@ -141,11 +141,11 @@ Partial Public NotInheritable Class OutlookAddIn
             End If
             ' This runs when the DSN is missing, is not of type Access, or its path was just
             ' updated. Each step logs its own error and the next step still runs.
-            If Not odbc_targetchanged Then
+            If Not odbcTargetMatches Then
                 Dim lError As String = String.Empty
                 ' The user and the empty password here match the connection string used in
                 ' InitHandler and Pst_FolderAdd.
-                lError = ODBCManager.CreateODBCDriver("connec00", Apppath_startup + "\connec00.mdb", "MS Access;", "admin", "")
+                lError = ODBCManager.CreateODBCDriver("connec00", AppDataPath + "\connec00.mdb", "MS Access;", "admin", "")
                 If lError IsNot String.Empty Then
                     If gDevelopper Then objFLog.Addlog("  =====> Error(CreateODBCDriver). Error - " & lError & "")
                 End If
@@ -170,8 +170,8 @@ Partial Public NotInheritable Class OutlookAddIn
             If APIWin32.GetKeyValue(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup\drvout00folder", "ConfigChanged") = "1" Then
                 If gDevelopper Then objFLog.Addlog(" Delete File connec00.mdb to REINITIALIZE THE DATABASE")
                 Try
-                    If System.IO.File.Exists(Apppath_startup + "\connec00.ldb") Then
-                        System.IO.File.Delete(Apppath_startup + "\connec00.ldb")
+                    If System.IO.File.Exists(AppDataPath + "\connec00.ldb") Then
+                        System.IO.File.Delete(AppDataPath + "\connec00.ldb")
                         If gDevelopper Then objFLog.Addlog(" DeleteFile(connec00.ldb)= " & bOK & " - " & lRet & " " & mLogError.DecodeAPIErrors(lRet))
                     End If
                 Catch
@@ -180,8 +180,8 @@ Partial Public NotInheritable Class OutlookAddIn
                     bDeleteDBExists = True
                 End Try
                 Try
-                    If System.IO.File.Exists(Apppath_startup + "\connec00.mdb") Then
-                        System.IO.File.Delete(Apppath_startup + "\connec00.mdb")
+                    If System.IO.File.Exists(AppDataPath + "\connec00.mdb") Then
+                        System.IO.File.Delete(AppDataPath + "\connec00.mdb")
                         If gDevelopper Then objFLog.Addlog(" DeleteFile(connec00.mdb)= " & bOK & " - " & lRet & " " & mLogError.DecodeAPIErrors(lRet))
                     End If
                 Catch
@@ -233,12 +233,12 @@ Partial Public NotInheritable Class OutlookAddIn
     ''' </summary>
     Friend Sub InitHandler()
         Dim DefaultContactsFolder As Outlook.MAPIFolder
-        Dim Apppath_initHandler As String
+        Dim AppDataPath As String
 
         Try
-            Apppath_initHandler = APIWin32.GetKeyValue(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup", "AppData")
+            AppDataPath = APIWin32.GetKeyValue(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup", "AppData")
 
-            If gDevelopper Then objFLog.Addlog("Apppath_InitHandler :" + Apppath_initHandler)
+            If gDevelopper Then objFLog.Addlog("Apppath_InitHandler :" + AppDataPath)
             If gDevelopper Then objFLog.Addlog("InitHandler()")
             If gDevelopper Then objFLog.Addlog(" Connecting to ODBC...")
             If gDevelopper Then objFLog.Addlog(" Get contacts folders selected from Registry...")
@@ -246,7 +246,7 @@ Partial Public NotInheritable Class OutlookAddIn
             If gDevelopper Then objFLog.Addlog(" Testing file existence (connec00.mdb)...")
             ' The presence of the database file decides between a refresh (gFirstTime False) and a
             ' first build (gFirstTime True).
-            If System.IO.File.Exists(Apppath_initHandler + "\connec00.mdb") Then
+            If System.IO.File.Exists(AppDataPath + "\connec00.mdb") Then
                 If gDevelopper Then objFLog.Addlog(" File exists: Connecting to database...")
                 cnODBC.ConnectionString = "DSN=connec00;UID=admin;PWD=;"
                 If cnODBC.State = ConnectionState.Closed Then cnODBC.Open()
@@ -488,7 +488,7 @@ Partial Public NotInheritable Class OutlookAddIn
     ''' </summary>
     Private Sub myOlFolders_FolderAdd(ByVal Folder As Outlook.MAPIFolder)
 
-        Dim confighanged As String
+        Dim IsNewSBCFolder As String
         If gDevelopper Then objFLog.Addlog("*** FolderAdd() ***")
         If Not (Folder Is Nothing) Then
             If Folder.DefaultItemType = Outlook.OlItemType.olContactItem Then
@@ -496,9 +496,9 @@ Partial Public NotInheritable Class OutlookAddIn
                     CreateCacheForAllPst()
                 Else
                     If gDevelopper Then objFLog.Addlog("  Test if it is SBC one...")
-                    confighanged = APIWin32.GetKeyValue(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup\outlook98", "IsNewSBCFolder")
-                    If Len(confighanged) > 0 Then
-                        If confighanged <> "0" Then
+                    IsNewSBCFolder = APIWin32.GetKeyValue(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup\outlook98", "IsNewSBCFolder")
+                    If Len(IsNewSBCFolder) > 0 Then
+                        If IsNewSBCFolder <> "0" Then
                             If gDevelopper Then objFLog.Addlog("    Set event on SBC contacts folder...")
                             WatchContactItems(Folder)
                             APIWin32.UpdateKey(HKEY_CURRENT_USER, "Software\Lormevan\4902\Popup\outlook98", "IsNewSBCFolder", "0")

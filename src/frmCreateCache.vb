@@ -36,8 +36,8 @@ Public Class frmCreateCache
                 cnODBC.ConnectionString = "DSN=connec00;UID=admin;PWD=;"
                 If cnODBC.State = ConnectionState.Closed Then cnODBC.Open()
 
-                Dim mCommand As New OdbcDataAdapter("SELECT * FROM TCache", cnODBC)
-                mCommand.Fill(mvarRecord, "TCache")
+                Dim mDataAdapter As New OdbcDataAdapter("SELECT * FROM TCache", cnODBC)
+                mDataAdapter.Fill(mvarRecord, "TCache")
                 gDataCache.RefreshPst()
 
             Catch mErr As Exception
