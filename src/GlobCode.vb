@@ -266,9 +266,7 @@ Module GlobCode
 
                                 If bFound Then
                                     If gDevelopper Then
-                                        If gDevelopper Then
-                                            objFLog.Addlog("  --> true (FoldersConfigured)")
-                                        End If
+                                        objFLog.Addlog("  --> true (FoldersConfigured)")
                                     End If
                                     'Used for Pim passport management
                                     Return bFound
